@@ -70,7 +70,6 @@ Public Class QueryString
 
                         Else
                             Dim PartnerID As PhoneParams.AprParam = prof.AprParams.Find(Function(x) x.Name = "\Brand\PartnerID")
-                            If PartnerID IsNot Nothing AndAlso Params IsNot Nothing Then Params.xxx_partnerID = PartnerID.Value
 
                             ' If decryption throws, the text becomes empty, so the checks below
                             ' report missing fields instead of the exception propagating.
@@ -83,6 +82,7 @@ Public Class QueryString
                             End Try
                             ' The decrypted text is split on ";" into qsParams fields.
                             Params = QueryStringToObject(Of qsParams)(str, ";")
+                            If PartnerID IsNot Nothing AndAlso Params IsNot Nothing Then Params.xxx_partnerID = PartnerID.Value
 
                             If String.IsNullOrEmpty(Params.schemeguid) Then
                                 Exceptions.Add(New qsException With {.exCode = ExceptionCode.scheme_guid_not_defined_in_encrypted_data})

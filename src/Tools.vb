@@ -136,14 +136,14 @@ Public Class Tools
         For Each o As HandlerRequest.c_Licensing.URL In incomingData.Licensing.WebLicURLs
             ' IIf turns the Boolean SetValue into 1 or 0. WebLicURLs must not be Nothing. An empty
             ' list adds no params.
-            oLicensingWebLicParamsList.Add(New ProvisioningXMLBuilder.Param With {.Name = "WebLicURL", .SetValue = IIf(o.SetValue, 1, 0), .Value = o.Value})
+            oLicensingWebLicParamsList.Add(New ProvisioningXMLBuilder.Param With {.Name = "WebLicURL", .SetValue = IIf(o.SetValue, 1, 0), .Value = o.URL})
         Next
 
         oLicensingLicParamsList = New List(Of ProvisioningXMLBuilder.Param)
         ' The same rule applies to LicURLs: it must not be Nothing, and an empty list adds no
         ' params.
         For Each o As HandlerRequest.c_Licensing.URL In incomingData.Licensing.LicURLs
-            oLicensingLicParamsList.Add(New ProvisioningXMLBuilder.Param With {.Name = "LicURL", .SetValue = IIf(o.SetValue, 1, 0), .Value = o.Value})
+            oLicensingLicParamsList.Add(New ProvisioningXMLBuilder.Param With {.Name = "LicURL", .SetValue = IIf(o.SetValue, 1, 0), .Value = o.URL})
         Next
 
         __c_Licensing = New ProvisioningXMLBuilder.EncryptedProvisioningData.c_Licensing With {
