@@ -4,7 +4,7 @@
 # (default 80). AUTOPROV_PROFILES names the profile store (default stubs/profiles.xml). Ctrl-C ends both.
 # "bash backend.sh test" builds, serves on a spare port, runs all tests and ends the servers.
 cd "$(dirname "$0")" || exit 1
-export MONO_IOMAP=all AUTOPROV_PROFILES=${AUTOPROV_PROFILES:-$PWD/stubs/profiles.xml}
+export AUTOPROV_PROFILES=${AUTOPROV_PROFILES:-$PWD/stubs/profiles.xml}
 free() { ! (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null; }
 
 if [ "$1" = test ]; then
