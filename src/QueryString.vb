@@ -25,7 +25,7 @@ Public Class QueryString
         phone_id_not_defined_in_encrypted_data = 3482
 
         scheme_guid_in_qs_does_not_match_with_encrypted_data = 3581
-        brand_id_in_qs_does_not_match_with_encrypted_data = 3581
+        brand_id_in_qs_does_not_match_with_encrypted_data = 3582
     End Enum
 
     Public Class qsException

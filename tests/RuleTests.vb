@@ -73,7 +73,7 @@ Public Class CheckTests
     <InlineData("schemeguid=unknown", "2021")>
     <InlineData("schemeguid=" & NoBrand, "2211")>
     <InlineData("schemeguid=" & NoSalt, "2231")>
-    <InlineData("schemeguid=" & Full & "&str=garbage", "3465,3471,3482,3581,3581")>
+    <InlineData("schemeguid=" & Full & "&str=garbage", "3465,3471,3482,3581,3582")>
     Public Sub FailedChecksGiveTheirCodes(query As String, codes As String)
         Assert.Equal(codes, String.Join(",", Check(query).Exceptions.Select(Function(e) e.exCode)))
     End Sub
