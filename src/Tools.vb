@@ -17,7 +17,6 @@ Public Class Tools
         Dim arr As ArrayList
         Dim brand As Integer
         Dim url As StringBuilder
-        Dim ret As String
         Dim salt As String
         Dim phoneid As String
         Dim prevphoneid As String
@@ -70,8 +69,7 @@ Public Class Tools
 
         'Add scheme guid and return the URL
         url.AppendFormat("&schemeguid={0}", schemeGUID)
-        ret = url.ToString()
-        Return ret
+        Return url.ToString()
 
     End Function
 
