@@ -103,7 +103,7 @@ Public Class Tools
 
         'The ORDER is important here, because this fields will be checked for changes
         'I think this paramters are important for the service!
-        For Each [property] As Reflection.PropertyInfo In GetType(HandlerRequest.c_SipAccount).GetProperties.ToList
+        For Each [property] As Reflection.PropertyInfo In GetType(HandlerRequest.c_SipAccount).GetProperties
             ' UniqueIDOfAccount is skipped here because it is set on the c_SipAccount itself, so
             ' it must not appear twice. GetProperties does not guarantee declaration order, so the
             ' order this loop yields is not something a change can rely on.
@@ -119,7 +119,7 @@ Public Class Tools
 
         'License
         oLicenseParamsList = New List(Of ProvisioningXMLBuilder.Param)
-        For Each prop As Reflection.PropertyInfo In GetType(HandlerRequest.c_License).GetProperties.ToList
+        For Each prop As Reflection.PropertyInfo In GetType(HandlerRequest.c_License).GetProperties
             ' Every public property of c_License becomes a param with its current value, so adding
             ' a property to that class adds a param here.
             oLicenseParamsList.Add(New ProvisioningXMLBuilder.Param With {.Name = prop.Name, .Value = prop.GetValue(incomingData.License)})
@@ -201,10 +201,10 @@ Public Class Tools
         _byteEncryptedProvisioningData = HelpersObnorelPublic.XML.Converts.XmlDocToBytes(_xmlEncryptedProvisioningData)
         ' The whole EncryptedProvisioningData XML is encrypted as one string with the internal SDK
         ' key. Only the SIP account params stay readable in the returned document.
-        _strEncryptedProvisioningData = AutoprovLibs.v2017.Cloud.AESCrypto.Encryption.Bytes2String(_byteEncryptedProvisioningData, CStr(AutoprovLibs.v2017.Cloud.AES_Encryption_SDK_INTERN_KEY))
+        _strEncryptedProvisioningData = AutoprovLibs.v2017.Cloud.AESCrypto.Encryption.Bytes2String(_byteEncryptedProvisioningData, AutoprovLibs.v2017.Cloud.AES_Encryption_SDK_INTERN_KEY)
 
         'Kontrolle
-        _strXMLDecoded = AutoprovLibs.v2017.Cloud.AESCrypto.Decryption.String2String(_strEncryptedProvisioningData, CStr(AutoprovLibs.v2017.Cloud.AES_Encryption_SDK_INTERN_KEY))
+        _strXMLDecoded = AutoprovLibs.v2017.Cloud.AESCrypto.Decryption.String2String(_strEncryptedProvisioningData, AutoprovLibs.v2017.Cloud.AES_Encryption_SDK_INTERN_KEY)
 
 
         'Schreibe in 'SipAccounts'
